@@ -157,6 +157,24 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
         '-----------------------CHECK ACTIVATION--------------------------------
         Dim pMEIA As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         If Me.IsActivated(pMEIA) = True Then
+            res = weightCalcToXLSX(AcadDoc)
+        Else
+            If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & Me.TORTERIORegAppName & "/" & Reflection.Assembly.GetExecutingAssembly().GetName().Name & ").")
+            Else
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & Me.TORTERIORegAppName & "/" & Reflection.Assembly.GetExecutingAssembly().GetName().Name & ").")
+            End If
+            res = False
+        End If
+        Return res
+
+    End Function
+
+    ''' <summary>
+    ''' Evaluates the drawing's room block and material entities into a result sheet of the workbook (the work behind the activation check).
+    ''' </summary>
+    Public Function weightCalcToXLSX(ByRef AcadDoc As Document) As Boolean
+        Dim res As Boolean = True
 
             '-----------------------CHECK VARIABLES/INPUT---------------------------------------------------
             If String.IsNullOrWhiteSpace(pRoomBlockLayer.Trim) = True Then
@@ -564,16 +582,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
 
             End If
 
-        Else
-            If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & Me.TORTERIORegAppName & "/" & Reflection.Assembly.GetExecutingAssembly().GetName().Name & ").")
-            Else
-                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & Me.TORTERIORegAppName & "/" & Reflection.Assembly.GetExecutingAssembly().GetName().Name & ").")
-            End If
-            res = False
-        End If
         Return res
-
     End Function
 
     ''' <summary>

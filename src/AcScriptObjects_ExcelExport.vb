@@ -4,9 +4,9 @@ Option Infer Off
 
 Imports System.ComponentModel
 
-Imports Autodesk.AutoCAD.ApplicationServices
-Imports Autodesk.AutoCAD.DatabaseServices
-Imports Autodesk.AutoCAD.EditorInput
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
 ''' <summary>
@@ -188,7 +188,7 @@ Public Class AcScriptObjects_ExcelExport
     '------------------------------------------------------
     'the INVOKE-code has to call the CBox.Core.CBox_function with a function/sub with the exact name
     '-----------------------------------------------------------------
-    Public Overrides Function executeFunction(ByVal AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
+    Public Overrides Function executeFunction(ByVal AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
         ' Returns True only when an Excel file was written. Selection, xref scan and export all
         ' run inside the activation check below.
         Dim bRET As Boolean = False
@@ -196,6 +196,28 @@ Public Class AcScriptObjects_ExcelExport
         Dim oMe As AcScriptObjects_ExcelExport = Me  'access to ME in a FUNCTION context
         'check if class is activated in current AutoCAD-Drawing
         If oMe.IsActivated(System.Reflection.Assembly.GetExecutingAssembly) Then
+            bRET = exportToExcel(AcadDoc)
+        Else
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" _
+                                                  & TORTERIORegAppName _
+                                                  & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.msgALL)
+            Else
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" _
+                                                   & TORTERIORegAppName _
+                                                   & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.msgALL)
+            End If
+            bRET = False
+        End If
+
+        Return bRET
+    End Function
+
+    ''' <summary>
+    ''' Selects the block references and writes them with their attributes to the XLSX file (the work behind the activation check).
+    ''' </summary>
+    Public Function exportToExcel(ByRef AcadDoc As Document) As Boolean
+        Dim bRET As Boolean = False
             Dim AcadDocED As Editor = AcadDoc.Editor
             'trans
             Dim trans As Transaction = Nothing
@@ -223,7 +245,7 @@ Public Class AcScriptObjects_ExcelExport
                                 'Xref...
                                 ' Open the xref database
                                 Dim xdb As Database = btr.GetXrefDatabase(False)
-                                Dim xRefSelObjIdCol As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = getSelectionFromXRef(xdb)
+                                Dim xRefSelObjIdCol As Teigha.DatabaseServices.ObjectIdCollection = getSelectionFromXRef(xdb)
                                 If Not xRefSelObjIdCol Is Nothing Then
                                     If xRefSelObjIdCol.Count > 0 Then
                                         For Each oId As ObjectId In xRefSelObjIdCol
@@ -292,19 +314,6 @@ Public Class AcScriptObjects_ExcelExport
                     trans = Nothing
                 End If
             End Try
-
-        Else
-            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" _
-                                                  & TORTERIORegAppName _
-                                                  & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.msgALL)
-            Else
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" _
-                                                   & TORTERIORegAppName _
-                                                   & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.msgALL)
-            End If
-            bRET = False
-        End If
 
         Return bRET
     End Function

@@ -1,7 +1,7 @@
 Imports OfficeOpenXml
 Imports System.IO
-Imports Autodesk.AutoCAD.DatabaseServices
-Imports Autodesk.AutoCAD.Geometry
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
 
 ''' <summary>
 ''' Shared routines that export block attributes to XLSX and import edited values back. The
@@ -305,7 +305,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                 ' rescans all rows, so every xref database is opened once rather than once per
                 ' row.
                 Dim WorkingTrAct As Transaction = Nothing
-                Dim XRefLock As Autodesk.AutoCAD.ApplicationServices.XrefFileLock = Nothing
+                Dim XRefLock As Bricscad.ApplicationServices.XrefFileLock = Nothing
 
                 'init Count-Variables
                 Dim CurrRow As Integer = Row_StartFill
@@ -455,7 +455,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                                         ' The xref file is locked before its database is
                                                         ' edited. The lock is released only after the commit
                                                         ' at the end of this drawing name.
-                                                        XRefLock = Autodesk.AutoCAD.ApplicationServices.XrefFileLock.LockFile(curS)
+                                                        XRefLock = Bricscad.ApplicationServices.XrefFileLock.LockFile(curS)
                                                     End If
                                                     'Obtain Ref-Dwg-DataBase (if not yet done already)
                                                     If CurrTargetDB Is Nothing Then
@@ -718,7 +718,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                     ' Tag replacement uses the active document's database, not the one TrAct
                     ' belongs to. Names not ending in .XLSX are used as given, without tag
                     ' replacement.
-                    expFilename = convertFileName(expFilename, Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database, ErrMsgType)
+                    expFilename = convertFileName(expFilename, Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database, ErrMsgType)
                     If expFilename = "" Then
                         allgood = False
                     End If

@@ -1,5 +1,5 @@
-Imports Autodesk.AutoCAD.ApplicationServices
-Imports Autodesk.AutoCAD.DatabaseServices
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
 
 Imports CBoxTools
 Imports CBoxToolsCAD
@@ -152,14 +152,32 @@ Imports CBoxToolsCAD
         End Set
     End Property
 
-    Public Overrides Function executeFunction(ByVal AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
+    Public Overrides Function executeFunction(ByVal AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
         Dim bReturn As Boolean = False
 
         ' Without activation nothing is locked or opened, a message is logged and the result is
         ' False.
         If IsActivated(System.Reflection.Assembly.GetExecutingAssembly()) Then
-            Dim oDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
-            Dim oTR As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
+            bReturn = importFromExcel(AcadDoc)
+        Else
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+            Else
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+            End If
+            bReturn = False
+        End If
+
+        Return bReturn
+    End Function
+
+    ''' <summary>
+    ''' Writes the attribute values of the XLSX file into the drawing's block references (the work behind the activation check).
+    ''' </summary>
+    Public Function importFromExcel(ByRef AcadDoc As Document) As Boolean
+        Dim bReturn As Boolean = False
+            Dim oDocLock As Bricscad.ApplicationServices.DocumentLock = Nothing
+            Dim oTR As Teigha.DatabaseServices.Transaction = Nothing
 
             Try
                 ' The document is locked before the transaction starts, and the Finally block
@@ -202,15 +220,6 @@ Imports CBoxToolsCAD
                 End If
 
             End Try
-        Else
-            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
-            Else
-                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
-            End If
-            bReturn = False
-        End If
-
         Return bReturn
     End Function
 
