@@ -61,8 +61,8 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
         End Sub
 
         ''' <summary>
-        ''' Builds and adds the table row. Returns False when the material is not in the material
-        ''' sheet, when its unit is unknown, or when reading the layer name throws.
+        ''' Builds the table row and adds it only when valid. Returns False when the material is not
+        ''' in the material sheet, when its unit is unknown, or when reading the layer name throws.
         ''' </summary>
         Private Function fillAndAddRow() As Boolean
 
@@ -116,7 +116,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                 tmp.Item("internalClassItem") = Me
 
                 pItemRow = tmp
-                pCadMatEntitiesTable.Rows.Add(tmp)
+                If res = True Then pCadMatEntitiesTable.Rows.Add(tmp)
 
             Catch ex As Exception
                 If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
