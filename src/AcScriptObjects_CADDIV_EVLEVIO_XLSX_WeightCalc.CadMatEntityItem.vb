@@ -167,7 +167,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
         ''' </summary>
         Public ReadOnly Property XlsRowKey As String
             Get
-                Return pItemRow.Item("PROJECT").ToString & "|||" & pItemRow.Item("DECK").ToString & "|||" & pItemRow.Item("ROOMNO.").ToString & "|||" & pItemRow.Item("ROOMNAME").ToString & "|||" & pItemRow.Item("MATTYPE").ToString
+                Return pItemRow.Item("PROJECT").ToString & "|||" & pItemRow.Item("DECK").ToString & "|||" & pItemRow.Item("ROOMNO.").ToString & "|||" & pItemRow.Item("ROOMNAME").ToString & "|||" & pItemRow.Item("CATEGORY").ToString & "|||" & pItemRow.Item("MATTYPE").ToString
             End Get
         End Property
 

@@ -22,7 +22,8 @@ Public Class WeightCalcTests
             mats.Cells("A2").LoadFromArrays({New Object() {"Category", "Material", "Thickness", "Unit", "kg/unit", "Density", "Comments"},
                                              New Object() {"Steel", "Plate", 0.005, "M²", 39.25, 7850, ""},
                                              New Object() {"Steel", "Profile", 0, "LM", 12, 7850, ""},
-                                             New Object() {"Outfit", "Chair", 0, "PIECE", 8, 0, "oak"}})
+                                             New Object() {"Outfit", "Chair", 0, "PIECE", 8, 0, "oak"},
+                                             New Object() {"Outfit", "Plate", 0.002, "M²", 5.4, 2700, ""}})
             Dim tpl As ExcelWorksheet = pkg.Workbook.Worksheets.Add("template")
             tpl.Cells("A1").Value = "Project"
             tpl.Cells("A2").Value = "Date"
@@ -111,18 +112,20 @@ Public Class WeightCalcTests
     End Sub
 
     <Fact>
-    Public Sub EqualMaterialsAddUpOnOneLineWhateverTheLayerCase()
+    Public Sub EqualMaterialsOfACategoryAddUpOnOneLineWhateverTheLayerCase()
         Dim doc As Document = NewDrawing()
         AddPolyline(doc, Prefix & "Steel_Profile", False, 0, 0, 1500, 0)
         AddPolyline(doc, Prefix & "Steel_PROFILE", False, 0, 0, 0, 250)
         AddPolyline(doc, Prefix & "Steel_Plate", True, 0, 0, 1000, 0, 1000, 1000, 0, 1000)
         AddPolyline(doc, Prefix & "Steel_plate", True, 0, 0, 2000, 0, 2000, 1000, 0, 1000)
+        AddPolyline(doc, Prefix & "Outfit_Plate", True, 0, 0, 1000, 0, 1000, 1000, 0, 1000)
         Dim file As String = NewWorkbook()
 
         Assert.True(Run(doc, file).Item1)
 
-        Assert.Equal({"Plate||3|", "Profile|1.75||"},
-                     Lines(file, "101_Galley").Skip(2).Select(Function(l) String.Join("|", l.Split("|"c).Skip(5).Take(4))))
+        ' A material of the same name in another category keeps a line of its own.
+        Assert.Equal({"1|Outfit|||", "1.1|Plate||1|", "2|Steel|||", "2.1|Plate||3|", "2.2|Profile|1.75||"},
+                     Lines(file, "101_Galley").Skip(1).Select(Function(l) String.Join("|", l.Split("|"c).Skip(4).Take(5))))
     End Sub
 
     <Fact>
