@@ -396,7 +396,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
 
                                 'insert blocks
                                 If Ret Then
-                                    insertBlocks(Layers, StartSheet)
+                                    Ret = insertBlocks(Layers, StartSheet)
                                 End If
                             End If
                             pAppForm.Dispose()
