@@ -127,6 +127,20 @@ Public Class ImportFromExcelTests
         Assert.Empty(Refs(doc))
     End Sub
 
+    <Fact>
+    Public Sub InsertBlocks_SettersRefuseInvalidValuesWithAMessageAndKeepTheOldOnes()
+        Dim job As New AcScriptObjects_CADBLOCK_ImportFromExcel()
+
+        Dim shown = Answering(AddressOf CloseIt, Sub()
+                                                     job.BlockScaleFactor = 0
+                                                     job.IDColNum = 0
+                                                 End Sub)
+
+        Assert.Equal({"Value for block scalefactor has to be > 0.0", "Value for column number has to be > 0"}, shown)
+        Assert.Equal(1.0, job.BlockScaleFactor)
+        Assert.Equal(1, job.IDColNum)
+    End Sub
+
     ' ---- Excel-Sheet: insert blocks 2 ----
 
     ''' <summary>Layer in column 1, X Y Z in 2-4, the NAME attribute from column 5.</summary>
