@@ -1,10 +1,4 @@
-Imports System.IO
-Imports Bricscad.ApplicationServices
-Imports OfficeOpenXml
 Imports Teigha.DatabaseServices
-Imports Teigha.Geometry
-Imports TORTERIO.CBox
-Imports TORTERIO.TORTERIOTools
 
 ''' <summary>XLSX EntHandleColumnCreate: writes the handle of the block at each row's point and direction into the workbook.</summary>
 Public Class EntHandleColumnCreateTests

@@ -1,10 +1,4 @@
-Imports System.IO
-Imports Bricscad.ApplicationServices
-Imports OfficeOpenXml
 Imports Teigha.DatabaseServices
-Imports Teigha.Geometry
-Imports TORTERIO.CBox
-Imports TORTERIO.TORTERIOTools
 
 ''' <summary>The job "Export block-attributes to Excel", run behind its licence check.</summary>
 Public Class ExcelExportTests

@@ -1,10 +1,4 @@
-Imports System.IO
-Imports Bricscad.ApplicationServices
-Imports OfficeOpenXml
 Imports Teigha.DatabaseServices
-Imports Teigha.Geometry
-Imports TORTERIO.CBox
-Imports TORTERIO.TORTERIOTools
 Imports Tests.ExcelExportTests
 
 ''' <summary>The job "Reimport block-attributes from Excel", run behind its licence check.</summary>

@@ -1,10 +1,5 @@
 Imports System.Windows.Forms
-Imports Bricscad.ApplicationServices
-Imports OfficeOpenXml
 Imports Teigha.DatabaseServices
-Imports Teigha.Geometry
-Imports TORTERIO.CBox
-Imports TORTERIO.TORTERIOTools
 
 ''' <summary>The two "Excel-Sheet: insert blocks" jobs, run on a drawing and a workbook as a user runs them.</summary>
 Public Class ImportFromExcelTests

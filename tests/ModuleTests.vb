@@ -1,9 +1,5 @@
 Imports System.Globalization
 Imports System.Threading
-Imports Bricscad.ApplicationServices
-Imports Teigha.Geometry
-Imports TORTERIO.CBox
-Imports TORTERIO.TORTERIOTools
 
 ''' <summary>What the CBox core sees of every module: its names and its licence check.</summary>
 Public Class ModuleTests

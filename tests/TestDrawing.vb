@@ -1,6 +1,4 @@
-Imports Bricscad.ApplicationServices
 Imports Teigha.DatabaseServices
-Imports Teigha.Geometry
 
 ' The tests share the host's active document and the message list, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>

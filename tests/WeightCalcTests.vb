@@ -1,9 +1,4 @@
-Imports Bricscad.ApplicationServices
-Imports OfficeOpenXml
 Imports Teigha.DatabaseServices
-Imports Teigha.Geometry
-Imports TORTERIO.CBox
-Imports TORTERIO.TORTERIOTools
 
 ''' <summary>The weight calculation: the room block and the material entities of a drawing become a result sheet of the workbook.</summary>
 Public Class WeightCalcTests
