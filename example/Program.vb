@@ -11,6 +11,7 @@ Imports TORTERIO.TORTERIOTools
 Module Program
 
     Sub Main()
+        Console.OutputEncoding = Text.Encoding.UTF8
         Dim doc As Document = Application.DocumentManager.Add("")
         Dim db As Database = doc.Database
         Using tr As Transaction = db.TransactionManager.StartTransaction()
