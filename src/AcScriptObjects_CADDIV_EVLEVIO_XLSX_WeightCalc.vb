@@ -171,7 +171,8 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
     End Function
 
     ''' <summary>
-    ''' Evaluates the drawing's room block and material entities into a result sheet of the workbook (the work behind the activation check).
+    ''' Evaluates the drawing's room block and material entities into a result sheet of the workbook
+    ''' (the work behind the activation check).
     ''' </summary>
     Public Function weightCalcToXLSX(ByRef AcadDoc As Document) As Boolean
         Dim res As Boolean = True

@@ -214,7 +214,8 @@ Public Class AcScriptObjects_ExcelExport
     End Function
 
     ''' <summary>
-    ''' Selects the block references and writes them with their attributes to the XLSX file (the work behind the activation check).
+    ''' Selects the block references and writes them with their attributes to the XLSX file (the
+    ''' work behind the activation check).
     ''' </summary>
     Public Function exportToExcel(ByRef AcadDoc As Document) As Boolean
         Dim bRET As Boolean = False

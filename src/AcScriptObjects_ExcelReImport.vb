@@ -172,7 +172,8 @@ Imports CBoxToolsCAD
     End Function
 
     ''' <summary>
-    ''' Writes the attribute values of the XLSX file into the drawing's block references (the work behind the activation check).
+    ''' Writes the attribute values of the XLSX file into the drawing's block references (the work
+    ''' behind the activation check).
     ''' </summary>
     Public Function importFromExcel(ByRef AcadDoc As Document) As Boolean
         Dim bReturn As Boolean = False
