@@ -17,29 +17,19 @@ Namespace Bricscad.ApplicationServices
     End Class
 
     Public Class DocumentCollection
-        Private ReadOnly mDocuments As New List(Of Document)
-
         Public Property MdiActiveDocument As Document
 
         ''' <summary>Opens a new, empty drawing and makes it the active document.</summary>
         Public Function Add(templateFileName As String) As Document
             Dim doc As New Document(New Database(True, False))
-            mDocuments.Add(doc)
             MdiActiveDocument = doc
             Return doc
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mDocuments.Count
-            End Get
-        End Property
     End Class
 
     Public Class Document
         Public ReadOnly Property Database As Database
         Public ReadOnly Property Editor As Bricscad.EditorInput.Editor
-        Friend mLockCount As Integer
 
         Friend Sub New(db As Database)
             Database = db
@@ -58,30 +48,16 @@ Namespace Bricscad.ApplicationServices
             End Get
         End Property
 
-        Public ReadOnly Property IsLocked As Boolean
-            Get
-                Return mLockCount > 0
-            End Get
-        End Property
-
         Public Function LockDocument() As DocumentLock
-            Return New DocumentLock(Me)
+            Return New DocumentLock()
         End Function
     End Class
 
+    ''' <summary>The document lock; the stand-in has one user and nothing to lock against.</summary>
     Public Class DocumentLock
         Implements IDisposable
 
-        Private mDocument As Document
-
-        Friend Sub New(doc As Document)
-            mDocument = doc
-            doc.mLockCount += 1
-        End Sub
-
         Public Sub Dispose() Implements IDisposable.Dispose
-            If mDocument IsNot Nothing Then mDocument.mLockCount -= 1
-            mDocument = Nothing
         End Sub
     End Class
 

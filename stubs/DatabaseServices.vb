@@ -35,11 +35,9 @@ Namespace Teigha.DatabaseServices
 
     Public Class RXClass
         Public ReadOnly Property DxfName As String
-        Public ReadOnly Property Name As String
 
-        Friend Sub New(dxfName As String, name As String)
+        Friend Sub New(dxfName As String)
             Me.DxfName = dxfName
-            Me.Name = name
         End Sub
     End Class
 
@@ -91,7 +89,7 @@ Namespace Teigha.DatabaseServices
 
         Public ReadOnly Property ObjectClass As RXClass
             Get
-                Return New RXClass(Obj.DxfName, Obj.GetType().Name)
+                Return New RXClass(Obj.DxfName)
             End Get
         End Property
 
@@ -172,13 +170,6 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property Database As Database
             Get
                 Return mDatabase
-            End Get
-        End Property
-
-        Public ReadOnly Property OwnerId As ObjectId
-            Get
-                If mOwner Is Nothing Then Return ObjectId.Null
-                Return mOwner.ObjectId
             End Get
         End Property
 
@@ -292,15 +283,6 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property ColorIndex As Integer
-            Get
-                Return mColor.ColorIndex
-            End Get
-            Set(value As Integer)
-                mColor = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, CShort(value))
-            End Set
-        End Property
-
         Public MustOverride Sub TransformBy(transform As Matrix3d)
     End Class
 
@@ -311,12 +293,6 @@ Namespace Teigha.DatabaseServices
         Public MustOverride Function GetDistanceAtParameter(value As Double) As Double
         Public MustOverride ReadOnly Property Area As Double
         Public Property Closed As Boolean
-
-        Public ReadOnly Property StartParam As Double
-            Get
-                Return 0
-            End Get
-        End Property
     End Class
 
     ''' <summary>A lightweight polyline of straight segments (bulges are stored but not drawn as arcs).</summary>
@@ -383,12 +359,6 @@ Namespace Teigha.DatabaseServices
                     sum += a.X * b.Y - b.X * a.Y
                 Next
                 Return Math.Abs(sum) / 2
-            End Get
-        End Property
-
-        Public ReadOnly Property Length As Double
-            Get
-                Return GetDistanceAtParameter(EndParam)
             End Get
         End Property
 
@@ -632,12 +602,6 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property PathName As String
             Get
                 Return mXrefPath
-            End Get
-        End Property
-
-        Public ReadOnly Property HasAttributeDefinitions As Boolean
-            Get
-                Return mEntityIds.Any(Function(id) TypeOf id.Obj Is AttributeDefinition AndAlso Not id.IsErased)
             End Get
         End Property
 

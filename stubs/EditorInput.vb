@@ -45,7 +45,6 @@ Namespace Bricscad.EditorInput
     Public Class PromptSelectionOptions
         Public Property AllowDuplicates As Boolean
         Public Property AllowSubSelections As Boolean
-        Public Property MessageForAdding As String = ""
     End Class
 
     Public Class PromptSelectionResult

@@ -41,10 +41,6 @@ Namespace Teigha.Geometry
             Return New Vector3d(X, Y, Z)
         End Function
 
-        Public Function DistanceTo(other As Point3d) As Double
-            Return (other - Me).Length
-        End Function
-
         Public Shared Operator +(p As Point3d, v As Vector3d) As Point3d
             Return New Point3d(p.X + v.X, p.Y + v.Y, p.Z + v.Z)
         End Operator
@@ -145,12 +141,6 @@ Namespace Teigha.Geometry
             Get
                 If m Is Nothing Then Return New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1}
                 Return m
-            End Get
-        End Property
-
-        Public Shared ReadOnly Property Identity As Matrix3d
-            Get
-                Return New Matrix3d(New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1})
             End Get
         End Property
 
