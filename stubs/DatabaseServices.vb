@@ -641,6 +641,12 @@ Namespace Teigha.DatabaseServices
 
         Friend mRecordIds As New List(Of ObjectId)
 
+        Friend Overrides ReadOnly Property DxfName As String
+            Get
+                Return "TABLE"
+            End Get
+        End Property
+
         Protected MustOverride Function RecordName(record As DBObject) As String
 
         Public Function Has(name As String) As Boolean
@@ -677,12 +683,6 @@ Namespace Teigha.DatabaseServices
     Public Class BlockTable
         Inherits SymbolTable
 
-        Friend Overrides ReadOnly Property DxfName As String
-            Get
-                Return "TABLE"
-            End Get
-        End Property
-
         Protected Overrides Function RecordName(record As DBObject) As String
             Return CType(record, BlockTableRecord).Name
         End Function
@@ -690,12 +690,6 @@ Namespace Teigha.DatabaseServices
 
     Public Class LayerTable
         Inherits SymbolTable
-
-        Friend Overrides ReadOnly Property DxfName As String
-            Get
-                Return "TABLE"
-            End Get
-        End Property
 
         Protected Overrides Function RecordName(record As DBObject) As String
             Return CType(record, LayerTableRecord).Name
