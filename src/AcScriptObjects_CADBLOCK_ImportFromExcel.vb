@@ -670,7 +670,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
                     Dim lyrID As New ObjectId
                     lyrID = createLayer(Tr_Act, Db, pBlockLayerName, 7, -1, 0.0, "", True, True, 0)
 
-                    Dim blkID As ObjectId = CBoxToolsCAD.insertBlockRef(pBlockName, Record1, BlkIns.Pnt, 0.0, New Teigha.Geometry.Scale3d(BlkIns.Scale), lyrID, True, True, Db, Tr_Act)
+                    Dim blkID As ObjectId = CBoxToolsCAD.insertBlockRef(pBlockName, Record1, BlkIns.Pnt, BlkIns.Rotation * Math.PI / 180, New Teigha.Geometry.Scale3d(BlkIns.Scale), lyrID, True, True, Db, Tr_Act)
                     ' An invalid or erased id is treated as the block not being available. The
                     ' loop stops and nothing is committed.
                     If blkID.IsValid AndAlso Not blkID.IsErased Then

@@ -41,8 +41,9 @@ Public Class ImportFromExcelTests
     Public Sub InsertBlocks_PlacesColouredBlocksWithTheirIDs()
         Dim doc As Document = NewDocument()
         AddBlockDef(doc.Database, Blk, "ID")
-        Dim job = Job1(Workbook({"ID", "X", "Y", "Z"}, {7, 10, 20, 0}, {8, 30, 40, 5}, {9, 50, 60, 10}))
+        Dim job = Job1(Workbook({"ID", "X", "Y", "Z", "Rot"}, {7, 10, 20, 0, 0}, {8, 30, 40, 5, 90}, {9, 50, 60, 10, 0}))
         job.ZScaleFactor = 2
+        job.RotationAngleColNum = 5
 
         Assert.True(job.importFromExcel(doc))
 
@@ -50,6 +51,8 @@ Public Class ImportFromExcelTests
         Assert.Equal({"(10,20,0)", "(30,40,10)", "(50,60,20)"}, r.Select(Function(b) b.Position.ToString()))
         Assert.All(r, Sub(b) Assert.Equal("CBoxExcelPnt", b.Layer))
         Assert.Equal({"7", "8", "9"}, r.Select(Function(b) Attributes(b)("ID")))
+        ' the rotation column holds degrees, the reference radians
+        Assert.Equal({0.0, Math.PI / 2, 0.0}, r.Select(Function(b) b.Rotation))
         ' lowest -> Max Depth Color (255,0,0), highest -> Min Depth Color (255,255,0), blend between
         Assert.Equal({"255,0,0", "255,128,0", "255,255,0"}, r.Select(Function(b) b.Color.ToString()))
     End Sub
