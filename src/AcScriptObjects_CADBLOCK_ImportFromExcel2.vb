@@ -352,7 +352,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                                 ' Each layer starts with scale 1 in the grid. The 0 stored by
                                 ' parseLayers is always overwritten from the grid before
                                 ' insertBlocks runs.
-                                .Rows.Add(Name.Key, 1)
+                                .Rows.Add(Name.Key, 1.0)
                             Next
                         End With
 

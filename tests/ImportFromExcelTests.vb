@@ -147,15 +147,21 @@ Public Class ImportFromExcelTests
             .YCoordCol = "3", .ZCoordCol = "4", .Attributes = "5|NAME", .Col1Start = -100, .Col1End = 100}
     End Function
 
-    ''' <summary>Answers the layer dialog: sets the scales given by layer, notes the listed rows and clicks the button.</summary>
-    Private Shared Function Dialog(button As String, listed As List(Of String), Optional scales As Dictionary(Of String, Double) = Nothing) As Action(Of Form)
+    ''' <summary>Answers the layer dialog: types the scales given by layer into their cells, notes the listed rows and clicks the button.</summary>
+    Private Shared Function Dialog(button As String, listed As List(Of String), Optional scales As Dictionary(Of String, String) = Nothing) As Action(Of Form)
         Return Sub(f)
                    Dim grid = CType(f.Controls.Find("DGV_Layers", True)(0), DataGridView)
                    For Each row As DataGridViewRow In grid.Rows
                        listed.Add(row.Cells(0).Value & "=" & row.Cells(1).Value)
-                       If scales IsNot Nothing AndAlso scales.ContainsKey(row.Cells(0).Value) Then row.Cells(1).Value = scales(row.Cells(0).Value)
+                       If scales IsNot Nothing AndAlso scales.ContainsKey(row.Cells(0).Value) Then
+                           grid.CurrentCell = row.Cells(1)
+                           grid.BeginEdit(True)
+                           grid.EditingControl.Text = scales(row.Cells(0).Value)
+                       End If
                    Next
-                   CType(f.Controls.Find(button, True)(0), Button).PerformClick()
+                   Dim b = CType(f.Controls.Find(button, True)(0), Button)
+                   b.Focus()
+                   b.PerformClick()
                End Sub
     End Function
 
@@ -169,7 +175,7 @@ Public Class ImportFromExcelTests
         job.ZScaleFactor = 2
         Dim listed As New List(Of String)
 
-        Answering(Dialog("B_Start", listed, New Dictionary(Of String, Double) From {{"Valves", 2.5}}), Sub() Assert.True(job.importFromExcel(doc)))
+        Answering(Dialog("B_Start", listed, New Dictionary(Of String, String) From {{"Valves", "2.5"}}), Sub() Assert.True(job.importFromExcel(doc)))
 
         Assert.Equal({"Pipes=1", "Valves=1"}, listed)
         Dim r As List(Of BlockReference) = Refs(doc)
@@ -201,7 +207,7 @@ Public Class ImportFromExcelTests
         Dim job = Job2(Workbook(TwoLayers))
         Dim msgs As List(Of String) = Nothing
 
-        Answering(Dialog("B_Start", New List(Of String), New Dictionary(Of String, Double) From {{"Valves", 0}}),
+        Answering(Dialog("B_Start", New List(Of String), New Dictionary(Of String, String) From {{"Valves", "0"}}),
                   Sub() msgs = NewMessages(Sub() Assert.False(job.importFromExcel(doc))))
 
         Assert.StartsWith("Invalid scale value for Layer 'Valves'", Assert.Single(msgs))
