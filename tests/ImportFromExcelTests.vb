@@ -187,6 +187,22 @@ Public Class ImportFromExcelTests
     End Sub
 
     <Fact>
+    Public Sub InsertBlocks2_ZColumnMinusOneInsertsAtZeroHeight()
+        Dim doc As Document = NewDocument()
+        AddBlockDef(doc.Database, Blk, "ID", "TAG")
+        Dim job = Job2(Workbook({"Pipes", 1, 2, "A"}, {"Valves", 4, 5, "B"}))
+        job.ZCoordCol = "-1"   ' "-1 if no Z-value specified"
+        job.Attributes = "4|TAG"
+
+        Answering(Dialog("B_Start", New List(Of String)), Sub() Assert.True(job.importFromExcel(doc)))
+
+        Dim r As List(Of BlockReference) = Refs(doc)
+        Assert.Equal({"(1,2,0)", "(4,5,0)"}, r.Select(Function(b) b.Position.ToString()))
+        Assert.Equal({"Pipes", "Valves"}, r.Select(Function(b) b.Layer))
+        Assert.Equal({"A", "B"}, r.Select(Function(b) Attributes(b)("TAG")))
+    End Sub
+
+    <Fact>
     Public Sub InsertBlocks2_CancelOrClosingInsertsNothing()
         Dim doc As Document = NewDocument()
         AddBlockDef(doc.Database, Blk, "ID", "NAME")
