@@ -542,6 +542,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
             Try
                 ReturnValue = importFromExcel(AcadDoc)
             Catch ex As Exception
+                ReturnValue = False
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim importieren der Excel Daten.", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
                 Else
@@ -604,7 +605,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
             End If
         End If
 
-        Dim dbExcel As OfficeOpenXml.ExcelPackage = New OfficeOpenXml.ExcelPackage()
+        Dim dbExcel As OfficeOpenXml.ExcelPackage = Nothing
         If Bso_CheckFlow Then
             Try
                 dbExcel = New OfficeOpenXml.ExcelPackage(New System.IO.FileInfo(File))
@@ -730,6 +731,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
                 If Not (AcDocLock Is Nothing) Then AcDocLock.Dispose() : AcDocLock = Nothing
             End Try
         End If
+        If Not (dbExcel Is Nothing) Then dbExcel.Dispose()
 
         Return Bso_CheckFlow
     End Function

@@ -238,6 +238,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
             Try
                 Ret = importFromExcel(AcadDoc)
             Catch ex As Exception
+                Ret = False
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     MessageAdd2("Fehler beim importieren der Excel Daten.", Nothing, MsgTypes.Undefined, False, Nothing)
                 Else
@@ -311,7 +312,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
 
         End If
 
-        Dim ExcelPackage As New ExcelPackage
+        Dim ExcelPackage As ExcelPackage = Nothing
         If Ret Then
             Try
                 ExcelPackage = New ExcelPackage(New FileInfo(ExcelSheetPath))
@@ -376,13 +377,13 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                                     ' Checking stops at the first invalid row. Rows before it
                                     ' have already updated Layers, but no blocks are inserted.
                                     Dim LayerName As String = Row.Cells(0).Value.ToString
-                                    ' Val reads only a leading number with "." as the decimal
-                                    ' point, whatever the culture. "2.5" gives 2.5, "2,5"
-                                    ' gives 2, and text gives 0, which is then rejected as not
-                                    ' > 0.
-                                    Dim Scale As Double = CDbl(Val(Row.Cells(1).Value.ToString))
+                                    ' The cell holds the Double that the grid parsed in the
+                                    ' user's culture ("0,5" under German), so it is read as a
+                                    ' number, not as text. An emptied cell gives 0, which is then
+                                    ' rejected as not > 0.
+                                    Dim Scale As Double = If(IsNumeric(Row.Cells(1).Value), CDbl(Row.Cells(1).Value), 0)
                                     If Scale > 0 Then
-                                        Layers(Row.Cells(0).Value.ToString) = CDbl(Val(Row.Cells(1).Value))
+                                        Layers(Row.Cells(0).Value.ToString) = Scale
                                     Else
                                         Ret = False
                                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -433,6 +434,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                 End If
             End If
         End If
+        If ExcelPackage IsNot Nothing Then ExcelPackage.Dispose()
 
         Return Ret
     End Function
@@ -481,13 +483,16 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
             For Each Attr In AttributesString
                 If pHasColumnHeader Then
                     Try
-                        ' getColNumber returns -1 for an unknown header. A second unknown
-                        ' header then collides on key -1, which is caught here and skipped.
+                        ' getColNumber returns -1 for an unknown header, which is reported
+                        ' here and makes the result False.
                         Dim ColNbrLoc As Integer = getColNumber(Sheet, Attr.Key)
+                        If ColNbrLoc < 1 Then Throw New ArgumentException(Attr.Key)
                         Attributes.Add(CInt(ColNbrLoc), Attr.Value)
                     Catch ex As Exception
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                            MessageAdd2("Spalte für Attribut '" & Attr.Value & "' ungültig", ex, MsgTypes.Undefined, False, Nothing)
                         Else
+                            MessageAdd2("Column for attribute '" & Attr.Value & "' not valid", ex, MsgTypes.Undefined, False, Nothing)
                         End If
                         Ret = False
                         Continue For
@@ -517,6 +522,16 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
         Dim colX As Integer = getColNumber(Sheet, XCoordCol)
         Dim colY As Integer = getColNumber(Sheet, YCoordCol)
         Dim colZ As Integer = getColNumber(Sheet, ZCoordCol)
+        ' In header mode a coordinate name missing from row 1 stops the read; only Z may be
+        ' set to -1 (no Z-value).
+        If pHasColumnHeader AndAlso (colX < 1 OrElse colY < 1 OrElse (colZ < 1 AndAlso ZCoordCol <> "-1")) Then
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                MessageAdd2("Koordinaten-Spalte nicht gefunden (X: '" & XCoordCol & "', Y: '" & YCoordCol & "', Z: '" & ZCoordCol & "')", Nothing, MsgTypes.Undefined, False, Nothing)
+            Else
+                MessageAdd2("Coordinate column not found (X: '" & XCoordCol & "', Y: '" & YCoordCol & "', Z: '" & ZCoordCol & "')", Nothing, MsgTypes.Undefined, False, Nothing)
+            End If
+            Return Nothing
+        End If
 
         ' ColumnHeaders reads the same flag as pHasColumnHeader, so row 1 is skipped only in
         ' header mode.
@@ -579,11 +594,11 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
         '-> Method 1: combined method
         'first compose column-number dictionary (called Attributes here)
         Dim attrToUse As New Dictionary(Of Integer, String)
-        parseColNumbers(Sheet, attrToUse)
+        Ret = parseColNumbers(Sheet, attrToUse)
 
         If Sheet IsNot Nothing Then
             Dim BlocksToInsert As List(Of BlockInsert) = blocksFromSheet(Sheet, attrToUse)
-            If BlocksToInsert IsNot Nothing AndAlso BlocksToInsert.Count > 0 Then
+            If Ret AndAlso BlocksToInsert IsNot Nothing AndAlso BlocksToInsert.Count > 0 Then
                 Try
                     ' Writes to the drawing database happen under the document lock, which is
                     ' released in Finally.
@@ -937,7 +952,6 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
     <Description("Use Column Header Name" & ControlChars.NewLine &
              "Verwende Spalten Namen.")> _
     <Category("Function-Details")> _
-    <Editor(GetType(FileSelectTypeEditor_XLSX_OPEN), GetType(UITypeEditor))>
     Public Property ColumnHeaders As Boolean
         Get
             Return pHasColumnHeader

@@ -245,9 +245,36 @@ Public Class ImportFromExcelTests
         Assert.Equal("Pipes", b.Layer)
         Assert.Equal("N1", Attributes(b)("NAME"))
 
+        job.Attributes = "label|NAME"
+        Dim msgs As List(Of String) = Nothing
+        Answering(Dialog("B_Start", New List(Of String)), Sub() msgs = NewMessages(Sub() Assert.False(job.importFromExcel(doc))))
+        Assert.Equal("Column for attribute 'NAME' not valid (label)", msgs(0))
+
+        job.Attributes = "name|NAME"
+        job.XCoordCol = "east"
+        Answering(Dialog("B_Start", New List(Of String)), Sub() msgs = NewMessages(Sub() Assert.False(job.importFromExcel(doc))))
+        Assert.Equal("Coordinate column not found (X: 'east', Y: 'y', Z: 'z')", msgs(0))
+        Assert.Single(Refs(doc))
+
         job.ColumnHeaders = False
-        Dim msgs = NewMessages(Sub() Assert.False(job.importFromExcel(doc)))
+        msgs = NewMessages(Sub() Assert.False(job.importFromExcel(doc)))
         Assert.Equal({"Invalid Settings: " & vbNewLine & "Layer Column Number"}, msgs)
+    End Sub
+
+    <Fact>
+    Public Sub InsertBlocks2_DecimalCommaScaleIsKeptUnderGermanCulture()
+        Dim doc As Document = NewDocument()
+        AddBlockDef(doc.Database, Blk, "ID", "NAME")
+        Dim job = Job2(Workbook(TwoLayers))
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Answering(Dialog("B_Start", New List(Of String), New Dictionary(Of String, String) From {{"Valves", "0,5"}}), Sub() Assert.True(job.importFromExcel(doc)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+
+        Assert.Equal({1.0, 0.5, 1.0}, Refs(doc).Select(Function(b) b.ScaleFactors.X))
     End Sub
 
     <Fact>
