@@ -185,8 +185,8 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
 
     ''' <summary>
     ''' Holds the document lock and a read transaction while it reads the model space blocks,
-    ''' and only writes to the workbook. Returns False when no blocks, no worksheet, or an error
-    ''' stops the run.
+    ''' and only writes to the workbook. Returns False when no blocks, no workbook, no worksheet,
+    ''' or an error stops the run.
     ''' </summary>
     Public Function EntHandleToXLSX(ByRef AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
         Dim AcadDB As Database = AcadDoc.Database
@@ -194,6 +194,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
         Dim acDocLock As Bricscad.ApplicationServices.DocumentLock = Nothing
 
         Dim acTransAction As TD_Mgd.Transaction = Nothing
+        Dim acXlsPackage As ExcelPackage = Nothing
         Dim FuncSuccess As Boolean = True
 
         Dim acBlkTblRec As BlockTableRecord
@@ -230,7 +231,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                     Dim acEntCol As DBObjectCollection = SelectionSet_to_DBObjectCollection(acSelSet, acTransAction)
 
                     If Not String.IsNullOrWhiteSpace(pFilePath) AndAlso File.Exists(pFilePath) Then
-                        Dim acXlsPackage As ExcelPackage = New ExcelPackage(New FileInfo(pFilePath))
+                        acXlsPackage = New ExcelPackage(New FileInfo(pFilePath))
 
                         Dim acXlsWorkSheet As ExcelWorksheet = acXlsPackage.Workbook.Worksheets(pSheetName)
 
@@ -271,19 +272,16 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
 
                                 Try
                                     For intXlsCol As Integer = 1 To intXlsLastCol
-                                        ' Position headers are read from the row just above
-                                        ' StartRow, not from HeaderRow; with the defaults both
-                                        ' are row 2, but changing only one of them splits them
-                                        ' apart.
-                                        Dim ObjHeader As Object = acXlsWorkSheet.GetValue(pStartRow - 1, intXlsCol)
+                                        ' Position headers are read from HeaderRow, like the
+                                        ' handle header.
+                                        Dim ObjHeader As Object = acXlsWorkSheet.GetValue(pHeaderRow, intXlsCol)
 
-                                        ' An empty cell is skipped without clearing
-                                        ' blnAllValueFilled, so an empty position cell leaves
-                                        ' that coordinate at 0.
-                                        If ObjHeader IsNot Nothing AndAlso acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol) IsNot Nothing Then
+                                        ' An empty position or direction cell clears
+                                        ' blnAllValueFilled, so the row is skipped.
+                                        If ObjHeader IsNot Nothing Then
                                             Select Case ObjHeader.ToString.Trim
                                                 Case pColNameXPos
-                                                    If Not String.IsNullOrWhiteSpace(ObjHeader.ToString.Trim) Then
+                                                    If Not String.IsNullOrWhiteSpace(Convert.ToString(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))) Then
                                                         ' Val reads only a leading number with a dot as the
                                                         ' decimal separator; text that does not start with a
                                                         ' number gives 0.
@@ -293,21 +291,21 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                                                         blnAllValueFilled = False
                                                     End If
                                                 Case pColNameYPos
-                                                    If Not String.IsNullOrWhiteSpace(ObjHeader.ToString.Trim) Then
+                                                    If Not String.IsNullOrWhiteSpace(Convert.ToString(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))) Then
                                                         dblPosY = Val(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))
                                                         intNumPropertis += 1
                                                     Else
                                                         blnAllValueFilled = False
                                                     End If
                                                 Case pColNameZPos
-                                                    If Not String.IsNullOrWhiteSpace(ObjHeader.ToString.Trim) Then
+                                                    If Not String.IsNullOrWhiteSpace(Convert.ToString(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))) Then
                                                         dblPosZ = Val(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))
                                                         intNumPropertis += 1
                                                     Else
                                                         blnAllValueFilled = False
                                                     End If
                                                 Case pColNameDirection
-                                                    If Not String.IsNullOrWhiteSpace(ObjHeader.ToString.Trim) Then
+                                                    If Not String.IsNullOrWhiteSpace(Convert.ToString(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))) Then
                                                         ' The direction result replaces blnAllValueFilled,
                                                         ' so text that is not one of the six axis codes
                                                         ' drops the whole row.
@@ -319,7 +317,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                                             End Select
                                         End If
 
-                                        ' Scanning stops at the first unusable direction or
+                                        ' Scanning stops at the first empty or unusable value or
                                         ' once all four values are read, so columns after that
                                         ' point in the row are never looked at.
                                         If Not blnAllValueFilled Then
@@ -384,6 +382,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                         Else
                             MessageAdd2("Excel Template '" & pFilePath & "' not Found")
                         End If
+                        FuncSuccess = False
                     End If
                 End If
 
@@ -408,6 +407,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                     acDocLock.Dispose()
                     acDocLock = Nothing
                 End If
+                If acXlsPackage IsNot Nothing Then acXlsPackage.Dispose()
             End Try
 
         End If

@@ -58,6 +58,18 @@ Public Class EntHandleColumnCreateTests
     End Sub
 
     <Fact>
+    Public Sub ThePositionColumnsAreNamedInTheHeaderRowWhenARowLiesBetweenItAndTheData()
+        Dim xlsx As String = Nothing
+        Dim doc As Document = SavedDrawing(xlsx)
+        Dim valve As ObjectId = InsertBlock(doc.Database, "VALVE", New Point3d(1.5, 2, 0))
+        WriteSheet(xlsx, {"m", "m", "m", "axis"}, {1.5, 2, 0, "(+Z)"})
+
+        Assert.True(New AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate With {.FilePath = xlsx, .StartRow = 4}.EntHandleToXLSX(doc))
+
+        Assert.Equal(HexHandle(valve), Cell(xlsx, 4, 28))
+    End Sub
+
+    <Fact>
     Public Sub TheDirectionDecidesBetweenTwoBlocksAtOnePoint()
         Dim xlsx As String = Nothing
         Dim doc As Document = SavedDrawing(xlsx)
