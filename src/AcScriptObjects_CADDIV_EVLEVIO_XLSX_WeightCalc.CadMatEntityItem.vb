@@ -62,7 +62,8 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
 
         ''' <summary>
         ''' Builds the table row and adds it only when valid. Returns False when the material is not
-        ''' in the material sheet, when its unit is unknown, or when reading the layer name throws.
+        ''' in the material sheet, when its unit is unknown or the entity has no length or area for
+        ''' it, or when reading the layer name throws.
         ''' </summary>
         Private Function fillAndAddRow() As Boolean
 
@@ -88,8 +89,10 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                             ' Drawing units are taken as millimetres: a length of 3500 gives 3.5
                             ' lm, and an area of 2000000 gives 2 m².
                             tmp.Item("LM") = pLength / 1000
+                            If pLength < 0 Then res = False
                         Case "M²".ToUpper
                             tmp.Item("M2") = pArea / 1000000
+                            If pArea < 0 Then res = False
                         Case "M³".ToUpper
 
                         Case Else
@@ -279,7 +282,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                 Dim maxRowID As Integer = ResultSheet.Dimension.End.Row
                 Dim ColumDefStartRowID As Integer = -1
                 For rowID As Integer = 1 To maxRowID
-                    Dim testID As String = ResultSheet.GetValue(rowID, 1).ToString
+                    Dim testID As String = Convert.ToString(ResultSheet.GetValue(rowID, 1))
                     If testID.ToUpper = "WEIGHTCALCULATION" Then
                         ColumDefStartRowID = rowID + 1
                         Exit For

@@ -346,14 +346,14 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
 
                     Dim AcadDoc_MS As BlockTableRecord = getModelSpace(ActTransaction, AcadDoc.Database, OpenMode.ForRead)
                     If res = True Then
-                        ' First pass: find the one block reference on the room layer. Its
+                        ' First pass: find the one room block reference on the room layer. Its
                         ' attributes supply project, deck, room number and name for every material
                         ' row, so finding a second one stops the run.
                         For Each ObjId As ObjectId In AcadDoc_MS
                             If ObjId.IsValid = True AndAlso ObjId.IsErased = False Then
                                 If ObjId.ObjectClass.DxfName.ToUpper = "INSERT" Then
                                     Dim Ent As Entity = ActTransaction.GetObject(ObjId, OpenMode.ForRead)
-                                    If Ent.Layer.ToUpper = pRoomBlockLayer.ToUpper Then
+                                    If Ent.Layer.ToUpper = pRoomBlockLayer.ToUpper AndAlso CBoxToolsCAD.isStringPartOfList(getBlockName(ActTransaction, Ent, True), pRoomBlockName.Split(";"c), False) Then
                                         If RoomItem Is Nothing Then
                                             RoomItem = New RoomEntItem(Ent, ActTransaction)
                                         Else
@@ -372,8 +372,8 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
 
                     'get other material blocks and polylines
                     If res = True AndAlso RoomItem IsNot Nothing Then
-                        ' Second pass, only when a room block exists: collect polylines and block
-                        ' references whose layer starts with the material prefix.
+                        ' Second pass, only when a room block exists: collect polylines and material
+                        ' block references whose layer starts with the material prefix.
                         For Each ObjId As ObjectId In AcadDoc_MS
                             Dim Ent As Entity = Nothing
                             If ObjId.IsValid = True AndAlso ObjId.IsErased = False Then
@@ -386,6 +386,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                                         Ent = ActTransaction.GetObject(ObjId, OpenMode.ForRead)
                                     ElseIf ObjId.ObjectClass.DxfName.ToUpper = "INSERT" Then
                                         Ent = ActTransaction.GetObject(ObjId, OpenMode.ForRead)
+                                        If Not CBoxToolsCAD.isStringPartOfList(getBlockName(ActTransaction, Ent, True), pMaterialBlockName.Split(";"c), False) Then Ent = Nothing
                                     Else
                                         'n/a
                                     End If
@@ -583,6 +584,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
 
             End If
 
+        If XlsPkg IsNot Nothing Then XlsPkg.Dispose()
         Return res
     End Function
 
