@@ -183,6 +183,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                         Else
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("XLSX-sheet contains multiple fieldnames with the same (none-unique) name ('" & valX & "'). Function cancelled!")
                         End If
+                        allgood = False
                     Else
                         'Add to List
                         ColNames.Add(valX.ToUpper, currCollIndex)
@@ -265,6 +266,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                 And String.IsNullOrWhiteSpace(ExcelFileSheet.Cells(CurrRow, 2).Text) _
                                 And String.IsNullOrWhiteSpace(ExcelFileSheet.Cells(CurrRow, 3).Text)
                 If NoDataFound = False Then
+                    currNullCount = 0
                     Dim val_DWG As String = ExcelFileSheet.Cells(CurrRow, ColPos_DWG).Text
                     'Check if FileName available 
                     If String.IsNullOrEmpty(val_DWG) Then
@@ -278,8 +280,8 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                         End If
                     End If
                 Else
-                    ' currNullCount is never reset when data follows, so the scan stops at the
-                    ' 21st blank row overall, consecutive or not.
+                    ' currNullCount is reset by each data row, so the scan stops at the 21st
+                    ' blank row in a row.
                     currNullCount += 1
                     If currNullCount > 20 Then
                         Exit Do
@@ -340,13 +342,13 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                 'Try to obtain EntHandle from _EntHandle 
                                 'instead of obtaining handle from DWGName + EntID  
                                 'because there might* be cases, that the Selected DWG is no active MainDWG
-                                Dim hnd As New Handle(CType(strCurrEntID, Long))
+                                Dim hnd As New Handle(If(IsNumeric(strCurrEntID), CType(strCurrEntID, Long), 0))
                                 ' The handle cell holds text such as "&h2A7", and VB's
                                 ' string-to-Long conversion reads the "&h" prefix as
                                 ' hexadecimal, so "&h2A7" becomes 679. Digits without the
                                 ' prefix would be read as decimal and give a different handle.
-                                ' A cell that cannot be converted throws here, and nothing in
-                                ' this loop catches it.
+                                ' A cell that is not a number (empty, or "2A7") gives handle 0,
+                                ' which is reported below as no valid handle.
                                 Dim entid As ObjectId = ObjectId.Null
                                 If AcadDocDB.TryGetObjectId(hnd, entid) = True Then
                                     'Get related Object
@@ -361,10 +363,10 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                             ' as an ident or info column. Layer, position, scale
                                             ' and rotation exported by getEntInfos are never
                                             ' written back, and an attribute whose tag starts
-                                            ' with _ENT cannot be imported. AttributeNames is
-                                            ' not consulted in this branch, so every other
-                                            ' header column is written.
-                                            If AttributeName.ToUpper.StartsWith("_ENT") OrElse AttributeName.ToUpper.StartsWith("_REF") Then
+                                            ' with _ENT cannot be imported. Columns that
+                                            ' isStringPartOfList rejects against AttNames are
+                                            ' skipped as well.
+                                            If AttributeName.ToUpper.StartsWith("_ENT") OrElse AttributeName.ToUpper.StartsWith("_REF") OrElse Not CBoxToolsCAD.isStringPartOfList(AttributeName, AttNames, False) Then
                                                 'DO NOT UPDATE IDENT-Fields
                                             Else
                                                 ' EPPlus .Text is the cell's displayed text, not its
@@ -488,7 +490,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                                 'Load a list in memory with attritbutes and values from excel
 
                                                 For Each AttName As KeyValuePair(Of String, Integer) In ColNames
-                                                    ' Unlike the current-drawing branch, xref rows only
+                                                    ' Like the current-drawing branch, xref rows only
                                                     ' write columns that isStringPartOfList accepts
                                                     ' against AttNames. There is no explicit skip of the
                                                     ' _ENT and _REF columns here.

@@ -69,17 +69,30 @@ Public Class ExcelReImportTests
     End Sub
 
     <Fact>
-    Public Sub XrefRowsUpdateTheChosenAttributesInTheXrefDrawing()
+    Public Sub RowsOfTheDrawingAndItsXrefUpdateOnlyTheChosenAttributes()
         Dim xref As Document = SavedPlan("Ground")
         Dim hall As ObjectId = Room(xref.Database, 1, "Hall", "30")
         Dim doc As Document = SavedPlan()
+        Dim kitchen As ObjectId = Room(doc.Database, 1, "Kitchen", "12")
         doc.Database.AttachXref(xref.Database.Filename, "Ground")
         Application.DocumentManager.MdiActiveDocument = doc
-        Dim file As String = Sheet(Ident & "NAME,AREA", {Hnd(hall), xref.Database.Filename, "", "Foyer", 99})
+        Dim file As String = Sheet(Ident & "NAME,AREA", {Hnd(hall), xref.Database.Filename, "", "Foyer", 99}, {Hnd(kitchen), doc.Database.Filename, "", "Lobby", 99})
 
         Assert.True(New AcScriptObjects_ExcelReImport With {.SourceFileName = file, .AttributeNamesToWorkOn = "NAM*"}.importFromExcel(doc))
 
         Assert.Equal("Foyer|30", String.Join("|", Attributes(Ref(hall)).Values))
+        Assert.Equal("Lobby|12", String.Join("|", Attributes(Ref(kitchen)).Values))
+    End Sub
+
+    <Fact>
+    Public Sub BlankRowsBetweenTheRowsDoNotEndTheSheet()
+        Dim doc As Document = SavedPlan()
+        Dim id As ObjectId = Room(doc.Database, 1, "Kitchen", "12")
+        Dim file As String = Sheet(Ident & "NAME", Enumerable.Range(0, 22).SelectMany(Function(i) {New Object() {Hnd(id), doc.Database.Filename, "", "Room" & i}, New Object() {"", "", "", ""}}).ToArray())
+
+        Assert.True(New AcScriptObjects_ExcelReImport With {.SourceFileName = file}.importFromExcel(doc))
+
+        Assert.Equal("Room21|12", String.Join("|", Attributes(Ref(id)).Values))
     End Sub
 
     <Fact>
@@ -109,10 +122,11 @@ Public Class ExcelReImportTests
                       "XLSX-sheet row '3' does not contain a valid handle. Function cancelled!"}, TORTERIOMessaging.Messages.Skip(TORTERIOMessaging.Messages.Count - 2))
         Assert.Equal(before, Dump(doc.Database))
 
-        file = Sheet(Ident & "NAME", {Hnd(id), dwg, "", "Lobby"}, {"no handle", dwg, "", "Y"})
-        Assert.False(New AcScriptObjects_ExcelReImport With {.SourceFileName = file}.importFromExcel(doc))
-        Assert.StartsWith("Error running 'executeFunction'.", TORTERIOMessaging.Messages.Last())
-        Assert.Equal(before, Dump(doc.Database))
+        file = Sheet(Ident & "NAME", {Hnd(id), dwg, "", "Lobby"}, {"", dwg, "", "Y"}, {"2A7", dwg, "", "Z"})
+        Assert.True(New AcScriptObjects_ExcelReImport With {.SourceFileName = file}.importFromExcel(doc))
+        Assert.Equal({"XLSX-sheet row '3' does not contain a valid handle. Function cancelled!",
+                      "XLSX-sheet row '4' does not contain a valid handle. Function cancelled!"}, TORTERIOMessaging.Messages.Skip(TORTERIOMessaging.Messages.Count - 2))
+        Assert.Equal("Lobby|12", String.Join("|", Attributes(Ref(id)).Values))
     End Sub
 
 End Class
