@@ -849,6 +849,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                         Else
                                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Row " & currHeaderRow.ToString & " contains multiple Fieldnames with the same (none-unique) name ('" & HeadFieldValue.Trim & "'). Function cancelled!", , ErrMsgType)
                                         End If
+                                        allgood = False
                                     Else
                                         'Add fieldname
                                         FieldNames.Add(HeadFieldValue.Trim.ToUpper, PosX)
@@ -989,12 +990,14 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                         ' A value becomes a number only if IsNumeric accepts it, it holds no
                         ' uppercase A to F, and it does not start with "&h". That keeps
                         ' handles and text such as "1E3" as text. Val only understands a dot
-                        ' as decimal separator, so commas are swapped first: a value "2,5"
-                        ' that passes IsNumeric is written as 2.5.
+                        ' as decimal separator, so where the culture's decimal separator is a
+                        ' comma, commas are swapped first: a value "2,5" that passes IsNumeric
+                        ' is written as 2.5. Elsewhere a comma is the thousands separator and
+                        ' is dropped, so "1,000" is written as 1000.
                         Dim colValue As Object = row(col.ColumnName)
                         'Check if colValue is numeric and if colvalue is not a number in number format
                         If IsNumeric(colValue) = True AndAlso stringContainsNoneNumericChars(colValue.ToString) = False AndAlso colValue.ToString.StartsWith("&h") = False Then
-                            colValue = Val(colValue.ToString.Replace(",", "."))
+                            colValue = Val(colValue.ToString.Replace(",", If(Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = ",", ".", "")))
                         Else
                         End If
                         ExcelFileSheet.Cells(dataRowNr, FieldNames(col.ColumnName.ToUpper)).Value = colValue
@@ -1566,7 +1569,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
             If NewColPosition < Table.Columns.Count Then
                 Table.Columns.Item(ColName).SetOrdinal(NewColPosition)
             Else
-                Table.Columns.Item(ColName).SetOrdinal(Table.Columns.Count)
+                Table.Columns.Item(ColName).SetOrdinal(Table.Columns.Count - 1)
             End If
         End If
     End Sub
@@ -1616,8 +1619,8 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                            Optional ByVal ErrMsgType As TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes = TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.ERR _
                                     ) _
                     As DataTable
-        ' Returns Nothing when the sheet yields no rows. Either way the connection is closed
-        ' afterwards.
+        ' Returns Nothing when the sheet yields no rows or cannot be read. Either way the
+        ' connection is closed afterwards.
         Dim returnValue As New DataTable
 
         'Init execution flag
@@ -1643,7 +1646,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
             'Close and release DBAcess
             DBaccess.Dispose()
         Catch ex As Exception
-
+            returnValue = Nothing
         Finally
             If Not DBaccess Is Nothing Then
                 DBaccess.Dispose()
@@ -1716,7 +1719,10 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
         'Determine what to set fot InitialDirectory and Filename
         If currFile Is Nothing Then
             If String.IsNullOrEmpty(Filepathstr) = False Then
-                FileOpenDia.InitialDirectory = My.Computer.FileSystem.GetFileInfo(PreselectedFileName).DirectoryName
+                Try
+                    FileOpenDia.InitialDirectory = My.Computer.FileSystem.GetFileInfo(PreselectedFileName).DirectoryName
+                Catch ex As Exception
+                End Try
             Else
                 FileOpenDia.InitialDirectory = "C:\"
             End If

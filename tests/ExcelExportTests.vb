@@ -81,6 +81,20 @@ Public Class ExcelExportTests
     End Sub
 
     <Fact>
+    Public Sub ThousandsSeparatorOfAnEnglishCultureIsNoDecimalPoint()
+        Dim saved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Dim doc As Document = SavedPlan()
+            Room(doc.Database, 1, "Hall", "1,000")
+            Export(New AcScriptObjects_ExcelExport With {.Selection_Type = ModelOnly, .DestFileName = Beside(doc, "hall.xlsx")}, doc, Nothing)
+            Assert.Equal(1000.0, Cells(Beside(doc, "hall.xlsx"))(1)(3))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BlockNameAndLayerFiltersChooseThePickedBlocks()
         Dim doc As Document = SavedPlan()
         Dim db As Database = doc.Database
