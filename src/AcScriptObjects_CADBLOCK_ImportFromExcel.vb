@@ -632,12 +632,11 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
                 BlockInsertPnts = readSheet(WkSheet)
                 If Not BlockInsertPnts Is Nothing Then
                     For Each InsPnt As BlockClasses.BlockInsert In BlockInsertPnts.Values
-                        Dim t As Double = InsPnt.Z
-                        If t > maxZ Then
-                            maxZ = t
+                        If InsPnt.Z > maxZ Then
+                            maxZ = InsPnt.Z
                         End If
-                        If t < minZ Then
-                            minZ = t
+                        If InsPnt.Z < minZ Then
+                            minZ = InsPnt.Z
                         End If
                     Next
                 Else
@@ -668,8 +667,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
 
                 Dim blockRefs As List(Of Teigha.DatabaseServices.BlockReference) = New List(Of BlockReference)
                 For Each BlkIns As BlockClasses.BlockInsert In BlockInsertPnts.Values
-                    Dim lyrID As New ObjectId
-                    lyrID = createLayer(Tr_Act, Db, pBlockLayerName, 7, -1, 0.0, "", True, True, 0)
+                    Dim lyrID As ObjectId = createLayer(Tr_Act, Db, pBlockLayerName, 7, -1, 0.0, "", True, True, 0)
 
                     Dim blkID As ObjectId = CBoxToolsCAD.insertBlockRef(pBlockName, Record1, BlkIns.Pnt, BlkIns.Rotation * Math.PI / 180, New Teigha.Geometry.Scale3d(BlkIns.Scale), lyrID, True, True, Db, Tr_Act)
                     ' An invalid or erased id is treated as the block not being available. The
@@ -858,22 +856,16 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
     Private Function assignColor(minCol As Drawing.Color, maxCol As Drawing.Color, Value As Double, MinZ As Double, MaxZ As Double) As Teigha.Colors.Color
         Dim ReturnValue As New Teigha.Colors.Color
 
-        Dim NoVal As Drawing.Color = Drawing.Color.Yellow
-
-        Dim minSurf As Double = MinZ
-        Dim maxSurf As Double = MaxZ
-        Dim SurfValue As Double = Value
-
         Dim rDiv As Double = Val(minCol.R) - Val(maxCol.R)
         Dim gDiv As Double = Val(minCol.G) - Val(maxCol.G)
         Dim bDiv As Double = Val(minCol.B) - Val(maxCol.B)
 
-        Dim maxDiff As Double = maxSurf - minSurf
+        Dim maxDiff As Double = MaxZ - MinZ
 
         ' When all points share one height the range is zero, so ratio 0 gives every block maxCol
         ' instead of a division by zero. Value must lie within MinZ..MaxZ, otherwise a channel can
         ' leave 0..255 and Convert.ToByte throws.
-        Dim ratio As Double = If(maxDiff = 0, 0.0, (SurfValue - minSurf) / (maxSurf - minSurf))
+        Dim ratio As Double = If(maxDiff = 0, 0.0, (Value - MinZ) / (MaxZ - MinZ))
 
         Dim R As Byte = Convert.ToByte(Math.Round(maxCol.R + (ratio * rDiv), 0))
         Dim G As Byte = Convert.ToByte(Math.Round(maxCol.G + (ratio * gDiv), 0))

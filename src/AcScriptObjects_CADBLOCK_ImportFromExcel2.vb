@@ -229,7 +229,6 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
     End Function
 
     Public Overrides Function executeFunction(AcadDoc As Document) As Boolean
-        Dim AcadDB As Database = AcadDoc.Database
         Dim Ret As Boolean = True
 
         ' The import runs only when the executing assembly is activated; otherwise a message
@@ -258,9 +257,6 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
     End Function
 
     Public Function importFromExcel(ByRef AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
-        Dim AcadDB As Database = AcadDoc.Database
-        Dim AcadDocLock As DocumentLock = Nothing
-        Dim AcadTransaction As Transaction = Nothing
         Dim Ret As Boolean = True
 
         Dim ErrMsgs As List(Of String) = Nothing
@@ -326,8 +322,6 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
             End Try
         End If
 
-        Dim BlocksToInsert As New List(Of BlockInsert)
-
         Dim StartSheet As ExcelWorksheet
         If Ret Then
             If ExcelPackage IsNot Nothing Then
@@ -364,8 +358,6 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                             ' values read below are the user's final ones.
                             Bricscad.ApplicationServices.Application.ShowModalDialog(pAppForm)
                         End If
-
-                        Dim ScaleDict As New Dictionary(Of String, Double)
 
                         '-> list ev. modified
                         If pAppForm.DGV_Layers.Rows.Count > 0 Then
@@ -479,7 +471,6 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                 End If
             Next
 
-            Dim MaxCol As Integer = Sheet.Dimension.End.Column
             For Each Attr In AttributesString
                 If pHasColumnHeader Then
                     Try
@@ -553,7 +544,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                         attr.Add(Att.Value.ToString, Sheet.GetValue(i, AttCol).ToString) 'NOTE: tags not trimmed
                     End If
                 Next
-                Dim LayerName As String = Sheet.GetValue(i, getColNumber(Sheet, LayerColumn)).ToString
+                Dim LayerName As String = Sheet.GetValue(i, colLayer).ToString
 
                 ' Val returns 0 for text that does not start with a number, so such a cell
                 ' puts the block at 0 on that axis without any message.
@@ -605,7 +596,6 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                     AcadDocLock = AcadDoc.LockDocument
                     AcadTransaction = AcadDoc.Database.TransactionManager.StartTransaction()
                     Dim AcadBlockTable As BlockTableRecord = getModelSpace(AcadTransaction, AcadDB, OpenMode.ForWrite)
-                    Dim InsertedBlocks As New List(Of BlockReference)
 
                     Dim CBoxBlockDef As Teigha.DatabaseServices.ObjectId = getBlockDefByBlockName(BlockName, True, True, AcadDB, AcadTransaction)
                     If CBoxBlockDef.IsValid AndAlso Not CBoxBlockDef.IsErased Then

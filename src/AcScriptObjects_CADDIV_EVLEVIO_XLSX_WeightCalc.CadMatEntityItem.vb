@@ -159,8 +159,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                 layername = layername.TrimStart(pMatLayerSplitChar)
                 Dim pos As Integer = layername.IndexOf(pMatLayerSplitChar)
                 Dim catname = Mid(layername, 1, pos)
-                Dim mattype As String = Mid(layername, catname.Length + 2)
-                Return mattype
+                Return Mid(layername, catname.Length + 2)
             End Get
         End Property
 

@@ -608,8 +608,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
         Dim Res As Double = -1
         Dim tmpVal = Sheet.GetValue(RowID, ColID)
         If tmpVal IsNot Nothing Then
-            Dim TestVal As Double = Val(tmpVal)
-            Res = TestVal
+            Res = Val(tmpVal)
         End If
         Return Res
     End Function
@@ -621,8 +620,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
         Dim Res As Integer = -1
         Dim tmpVal = Sheet.GetValue(RowID, ColID)
         If tmpVal IsNot Nothing Then
-            Dim TestVal As Integer = Val(tmpVal)
-            Res = TestVal
+            Res = Val(tmpVal)
         End If
         Return Res
     End Function

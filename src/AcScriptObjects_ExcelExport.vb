@@ -146,7 +146,6 @@ Public Class AcScriptObjects_ExcelExport
             Return pUserDef_FunctionTreeIconImageSmall_XLS
         End Get
         Set(ByVal value As System.Drawing.Image)
-            Dim oTMP As Drawing.Image = pUserDef_FunctionTreeIconImageSmall_XLS
             pUserDef_FunctionTreeIconImageSmall_XLS = value
             ' The base class gets the same image, so both report the icon set here.
             MyBase.UserDef_FunctionTreeIconImageSmall = value
@@ -163,7 +162,6 @@ Public Class AcScriptObjects_ExcelExport
             Return pUserDef_FunctionTreeIconImageLarge_XLS
         End Get
         Set(ByVal value As System.Drawing.Image)
-            Dim oTMP As Drawing.Image = pUserDef_FunctionTreeIconImageLarge_XLS
             pUserDef_FunctionTreeIconImageLarge_XLS = value
             MyBase.UserDef_FunctionTreeIconImageLarge = value
         End Set

@@ -172,7 +172,6 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
             'Find Startposition and end-position (where there is no more text for at least 20 times in a row)
             Dim currCollIndex As Integer = 1
             Dim lastCollIndexWithValue As Integer = -1
-            Dim valIcount As Integer = Row_Header
             Dim valX As String
             Do
                 valX = ExcelFileSheet.Cells(Row_Header, currCollIndex).Text
@@ -251,11 +250,9 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
         If allgood = True Then
             Dim CurrRow As Integer = Row_StartFill
             Dim currNullCount As Integer = 0
-            ' These lookups cannot miss, because all three ident columns were checked in the
-            ' header step.
-            Dim ColPos_ID As Integer = ColNames(pIDColName_CBox_Handle.ToUpper)
+            ' This lookup cannot miss, because the ident columns were checked in the header
+            ' step.
             Dim ColPos_DWG As Integer = ColNames(pIDColName_CBox_MainDwgName.ToUpper)
-            Dim ColPos_RefDWG As Integer = ColNames(pIDColName_CBox_RefDwgName.ToUpper)
             Dim NoDataFound As Boolean
 
             Do
@@ -314,7 +311,6 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                 Dim currNullCount As Integer = 0
                 Dim ColPos_ID As Integer = ColNames(pIDColName_CBox_Handle.ToUpper)
                 Dim ColPos_DWG As Integer = ColNames(pIDColName_CBox_MainDwgName.ToUpper)
-                Dim ColPos_RefDWG As Integer = ColNames(pIDColName_CBox_RefDwgName.ToUpper)
                 Dim strCurrDwgName As String
                 Dim strCurrEntID As String
 
@@ -612,10 +608,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                 ' result is placed in the drawing's folder, even if FileName held its own
                 ' folder. For Plan.dwg, "<<DRAWINGNAME>>_export.xlsx" becomes
                 ' "Plan_EXPORT.XLSX" next to the drawing.
-                Dim NewStr As String = My.Computer.FileSystem.CombinePath(strPath, strSplit(0) + strCurDwgName + strSplit(1))
-
-                'Set Filename
-                returnValue = NewStr
+                returnValue = My.Computer.FileSystem.CombinePath(strPath, strSplit(0) + strCurDwgName + strSplit(1))
             Else
                 If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Aktuelle DWG nicht gesichert, daher hat diese keinen gültige Dateinamen. Funktion abgebrochen!", , ErrMsgType)
@@ -796,7 +789,6 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                     If My.Computer.FileSystem.FileExists(expFilename) Then
                         ExcelPack = New ExcelPackage(New FileInfo(expFilename))
                     Else
-                        Dim myfileinfo As New FileInfo(expFilename)
                         ExcelPack = New ExcelPackage(New FileInfo(expFilename))
 
                         'Check that Excel has existing sheets with given name - if a sheetname is given.
@@ -1415,8 +1407,6 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
 
         'Populating returnvalue table
         Try
-            'Init return value
-            returnValue = New DataTable
             'Adding objects to return value
             For Each ObjID As ObjectId In ObjIDs
                 If ObjID.IsValid AndAlso ObjID.IsErased = False Then

@@ -129,7 +129,6 @@ Imports CBoxToolsCAD
         Set(ByVal value As Image)
             ' The image is kept locally and in the base property. Because of XmlIgnore it is not
             ' serialized, so after loading the icon comes from the resources again.
-            Dim oTemp As Image = pUserDef_FunctionTreeIconImageSmall_XLS
             pUserDef_FunctionTreeIconImageSmall_XLS = value
             MyBase.UserDef_FunctionTreeIconImageSmall = value
         End Set
@@ -146,7 +145,6 @@ Imports CBoxToolsCAD
             Return pUserDef_FunctionTreeIconImageLarge_XLS
         End Get
         Set(ByVal value As Image)
-            Dim oTemp As Image = pUserDef_FunctionTreeIconImageLarge_XLS
             pUserDef_FunctionTreeIconImageLarge_XLS = value
             MyBase.UserDef_FunctionTreeIconImageLarge = value
         End Set
