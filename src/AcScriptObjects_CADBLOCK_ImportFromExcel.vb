@@ -478,10 +478,10 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
 
         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
             ReturnValue = "Fügt Blöcke laut Koordinaten- und Skalierungswerten der Tabelle in die Zeichnung ein (Nach Z klassifiziert)"
-            ReturnValue &= Chr(13) & Chr(10)
+            ReturnValue &= vbCrLf
         Else
             ReturnValue = "Inserts blocks according to coordinates and scale factors listed in a data sheet"
-            ReturnValue &= Chr(13) & Chr(10)
+            ReturnValue &= vbCrLf
         End If
 
         Return ReturnValue

@@ -159,9 +159,9 @@ Imports CBoxToolsCAD
             bReturn = importFromExcel(AcadDoc)
         Else
             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             Else
-                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             End If
             bReturn = False
         End If
@@ -200,9 +200,9 @@ Imports CBoxToolsCAD
 
             Catch ex As Exception
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Durchführen von 'executeFunction'.", ex, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Durchführen von 'executeFunction'.", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 Else
-                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error running 'executeFunction'.", ex, CType(255, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes), False, Nothing)
+                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error running 'executeFunction'.", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End If
                 ' An exception skips the commit as well, so a failure part-way through leaves the
                 ' drawing unchanged.
