@@ -478,7 +478,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                         ' here and makes the result False.
                         Dim ColNbrLoc As Integer = getColNumber(Sheet, Attr.Key)
                         If ColNbrLoc < 1 Then Throw New ArgumentException(Attr.Key)
-                        Attributes.Add(CInt(ColNbrLoc), Attr.Value)
+                        Attributes.Add(ColNbrLoc, Attr.Value)
                     Catch ex As Exception
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                             MessageAdd2("Spalte für Attribut '" & Attr.Value & "' ungültig", ex, MsgTypes.Undefined, False, Nothing)
@@ -541,7 +541,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                     ' Empty cells are skipped, so that attribute keeps the value the block
                     ' gives it.
                     If Sheet.GetValue(i, AttCol) IsNot Nothing Then
-                        attr.Add(Att.Value.ToString, Sheet.GetValue(i, AttCol).ToString) 'NOTE: tags not trimmed
+                        attr.Add(Att.Value, Sheet.GetValue(i, AttCol).ToString) 'NOTE: tags not trimmed
                     End If
                 Next
                 Dim LayerName As String = Sheet.GetValue(i, colLayer).ToString
@@ -873,9 +873,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
         ' appear among the exploded entities.
         For Each blck In Blocks
             Dim ResultBlock As New DBObjectCollection
-            For Each attAdb In blck.AttributeCollection 'erase attributes
-                Dim attReff As Teigha.DatabaseServices.ObjectId
-                attReff = CType(attAdb, Teigha.DatabaseServices.ObjectId)
+            For Each attReff As Teigha.DatabaseServices.ObjectId In blck.AttributeCollection 'erase attributes
                 Dim currAtt = CType(TrAct.GetObject(attReff, OpenMode.ForWrite), AttributeReference)
                 currAtt.TextString = ""
                 currAtt.Erase()

@@ -1426,7 +1426,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                 If attObjID.IsValid AndAlso attObjID.IsErased = False Then
                                     Dim attRef As AttributeReference = CType(TrAct.GetObject(attObjID, OpenMode.ForRead), AttributeReference)
                                     Dim attName As String = attRef.Tag.ToUpper
-                                    Dim attVal As String = CType(attRef, DBText).TextString
+                                    Dim attVal As String = attRef.TextString
                                     'Save to Return-Value
                                     saveValtoRow(currRow, attName, GetType(System.String), attVal)
                                 End If
@@ -1703,7 +1703,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
         Try
             ' GetFileInfo throws on a malformed path. The exception is swallowed, and the
             ' dialog falls back to no preselected file.
-            If String.IsNullOrEmpty(Filepathstr) = False Then currFile = My.Computer.FileSystem.GetFileInfo(Filepathstr.ToString.Trim)
+            If String.IsNullOrEmpty(Filepathstr) = False Then currFile = My.Computer.FileSystem.GetFileInfo(Filepathstr.Trim)
         Catch ex As Exception
         End Try
         'Determine what to set fot InitialDirectory and Filename
