@@ -268,7 +268,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                                 Dim dblPosX As Double = 0, dblPosY As Double = 0, dblPosZ As Double = 0
                                 Dim vecDir As Vector3d = Nothing
                                 Dim blnAllValueFilled As Boolean = True
-                                Dim intNumPropertis As Integer = 0
+                                Dim intNumProperties As Integer = 0
 
                                 Try
                                     For intXlsCol As Integer = 1 To intXlsLastCol
@@ -286,21 +286,21 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                                                         ' decimal separator; text that does not start with a
                                                         ' number gives 0.
                                                         dblPosX = Val(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))
-                                                        intNumPropertis += 1
+                                                        intNumProperties += 1
                                                     Else
                                                         blnAllValueFilled = False
                                                     End If
                                                 Case pColNameYPos
                                                     If Not String.IsNullOrWhiteSpace(Convert.ToString(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))) Then
                                                         dblPosY = Val(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))
-                                                        intNumPropertis += 1
+                                                        intNumProperties += 1
                                                     Else
                                                         blnAllValueFilled = False
                                                     End If
                                                 Case pColNameZPos
                                                     If Not String.IsNullOrWhiteSpace(Convert.ToString(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))) Then
                                                         dblPosZ = Val(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol))
-                                                        intNumPropertis += 1
+                                                        intNumProperties += 1
                                                     Else
                                                         blnAllValueFilled = False
                                                     End If
@@ -310,7 +310,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                                                         ' so text that is not one of the six axis codes
                                                         ' drops the whole row.
                                                         blnAllValueFilled = returnDirVector(acXlsWorkSheet.GetValue(intCurXlsRow, intXlsCol).ToString, vecDir)
-                                                        intNumPropertis += 1
+                                                        intNumProperties += 1
                                                     Else
                                                         blnAllValueFilled = False
                                                     End If
@@ -322,7 +322,7 @@ Public Class AcScriptObjects_CADBLOCKATT_EVLEVIO_XLSX_EntHandleColumnCreate
                                         ' point in the row are never looked at.
                                         If Not blnAllValueFilled Then
                                             Exit For
-                                        ElseIf intNumPropertis = 4 Then
+                                        ElseIf intNumProperties = 4 Then
                                             Exit For
                                         End If
 

@@ -663,13 +663,13 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
                 '   transaction start
                 AcDocLock = AcadDoc.LockDocument
                 Tr_Act = AcadDoc.Database.TransactionManager.StartTransaction
-                Dim Record1 As Teigha.DatabaseServices.BlockTableRecord = getModelSpace(Tr_Act, Db, Teigha.DatabaseServices.OpenMode.ForWrite)
+                Dim AcadModelSpace As Teigha.DatabaseServices.BlockTableRecord = getModelSpace(Tr_Act, Db, Teigha.DatabaseServices.OpenMode.ForWrite)
 
                 Dim blockRefs As List(Of Teigha.DatabaseServices.BlockReference) = New List(Of BlockReference)
                 For Each BlkIns As BlockClasses.BlockInsert In BlockInsertPnts.Values
                     Dim lyrID As ObjectId = createLayer(Tr_Act, Db, pBlockLayerName, 7, -1, 0.0, "", True, True, 0)
 
-                    Dim blkID As ObjectId = CBoxToolsCAD.insertBlockRef(pBlockName, Record1, BlkIns.Pnt, BlkIns.Rotation * Math.PI / 180, New Teigha.Geometry.Scale3d(BlkIns.Scale), lyrID, True, True, Db, Tr_Act)
+                    Dim blkID As ObjectId = CBoxToolsCAD.insertBlockRef(pBlockName, AcadModelSpace, BlkIns.Pnt, BlkIns.Rotation * Math.PI / 180, New Teigha.Geometry.Scale3d(BlkIns.Scale), lyrID, True, True, Db, Tr_Act)
                     ' An invalid or erased id is treated as the block not being available. The
                     ' loop stops and nothing is committed.
                     If blkID.IsValid AndAlso Not blkID.IsErased Then
@@ -695,8 +695,8 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
                 '   explode
                 If Bso_CheckFlow Then
                     If pExplode Then
-                        Dim mCurve As DBObjectCollection = explodeBlocks(Tr_Act, Record1, blockRefs)
-                        If mCurve.Count >= 0 Then
+                        Dim ExplodedEnts As DBObjectCollection = explodeBlocks(Tr_Act, AcadModelSpace, blockRefs)
+                        If ExplodedEnts.Count >= 0 Then
                             '   nix tun
                         Else
                             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -820,9 +820,9 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
             For Each I As ObjectId In Blk.AttributeCollection
                 ' The attribute text is cleared and the attribute erased before Explode, so the ID
                 ' does not turn into loose text geometry.
-                Dim TEnttity As AttributeReference = CType(TrAct.GetObject(I, Teigha.DatabaseServices.OpenMode.ForWrite), AttributeReference)
-                TEnttity.TextString = ""
-                TEnttity.Erase()
+                Dim AttRef As AttributeReference = CType(TrAct.GetObject(I, Teigha.DatabaseServices.OpenMode.ForWrite), AttributeReference)
+                AttRef.TextString = ""
+                AttRef.Erase()
             Next
 
             Blk.Explode(ents)

@@ -595,7 +595,7 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                     ' released in Finally.
                     AcadDocLock = AcadDoc.LockDocument
                     AcadTransaction = AcadDoc.Database.TransactionManager.StartTransaction()
-                    Dim AcadBlockTable As BlockTableRecord = getModelSpace(AcadTransaction, AcadDB, OpenMode.ForWrite)
+                    Dim AcadModelSpace As BlockTableRecord = getModelSpace(AcadTransaction, AcadDB, OpenMode.ForWrite)
 
                     Dim CBoxBlockDef As Teigha.DatabaseServices.ObjectId = getBlockDefByBlockName(BlockName, True, True, AcadDB, AcadTransaction)
                     If CBoxBlockDef.IsValid AndAlso Not CBoxBlockDef.IsErased Then
@@ -612,11 +612,11 @@ Public Class AcScriptObjects_CADBLOCK_ImportFromExcel2
                             Dim PosLoc As New Teigha.Geometry.Point3d(Blck.X, Blck.Y, Blck.Z * ZScaleFactor) 'apply scalefactor to Z-coordinate
                             ' The per-layer value from the dialog is used as a uniform scale.
                             ' BlockInsert.Scale is not read here.
-                            Dim BlckRef As Teigha.DatabaseServices.ObjectId = insertBlockRef(CBoxBlockDef, AcadBlockTable, PosLoc,,
+                            Dim BlckRefId As Teigha.DatabaseServices.ObjectId = insertBlockRef(CBoxBlockDef, AcadModelSpace, PosLoc,,
                                     New Teigha.Geometry.Scale3d(Scale), NewLayerLoc, AcadDB, AcadTransaction)
                             ' The new reference is opened for write because its attributes and
                             ' its color are changed below.
-                            Dim BlckRefEnt As BlockReference = CType(AcadTransaction.GetObject(BlckRef, OpenMode.ForWrite), BlockReference) 'open the entity for write
+                            Dim BlckRefEnt As BlockReference = CType(AcadTransaction.GetObject(BlckRefId, OpenMode.ForWrite), BlockReference) 'open the entity for write
 
                             ' assign (block) attributes
                             Dim attCollect As Teigha.DatabaseServices.AttributeCollection = BlckRefEnt.AttributeCollection

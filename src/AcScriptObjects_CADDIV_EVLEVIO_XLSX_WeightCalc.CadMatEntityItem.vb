@@ -34,14 +34,14 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                 ' Every polyline type derives from Curve. Length is the distance along the whole
                 ' curve in drawing units. Area is only taken for closed curves and stays -1
                 ' otherwise.
-                Dim p As Teigha.DatabaseServices.Curve = Ent
-                If p Is Nothing Then
+                Dim EntCurve As Teigha.DatabaseServices.Curve = Ent
+                If EntCurve Is Nothing Then
                     pEntIsCurve = False
                 Else
                     pEntIsCurve = True
-                    pLength = p.GetDistanceAtParameter(p.EndParam)
-                    If p.Closed = True Then
-                        pArea = p.Area
+                    pLength = EntCurve.GetDistanceAtParameter(EntCurve.EndParam)
+                    If EntCurve.Closed = True Then
+                        pArea = EntCurve.Area
                     End If
                 End If
             End If
@@ -70,28 +70,28 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
             Dim res As Boolean = True
 
             Try
-                Dim tmp = pCadMatEntitiesTable.NewRow
+                Dim ItemRow = pCadMatEntitiesTable.NewRow
 
-                tmp.Item("PROJECT") = pRoomEnt.Project
-                tmp.Item("DECK") = pRoomEnt.Deck
-                tmp.Item("ROOMNO.") = pRoomEnt.RoomNumber
-                tmp.Item("ROOMNAME") = pRoomEnt.RoomName
-                tmp.Item("CATEGORY") = Me.Category
+                ItemRow.Item("PROJECT") = pRoomEnt.Project
+                ItemRow.Item("DECK") = pRoomEnt.Deck
+                ItemRow.Item("ROOMNO.") = pRoomEnt.RoomNumber
+                ItemRow.Item("ROOMNAME") = pRoomEnt.RoomName
+                ItemRow.Item("CATEGORY") = Me.Category
                 Dim matItem As XlsMaterialListItem = XlsMaterialListItem.findItem(Me.Category, Me.MaterialType)
                 If matItem IsNot Nothing Then
-                    tmp.Item("MATTYPE") = matItem.MatType
+                    ItemRow.Item("MATTYPE") = matItem.MatType
                     ' Only the quantity column matching the unit gets a value. The other two stay
                     ' DBNull and are skipped when writing to Excel.
                     Select Case matItem.Unit.ToUpper
                         Case "PIECE"
-                            tmp.Item("PIECE") = 1
+                            ItemRow.Item("PIECE") = 1
                         Case "LM"
                             ' Drawing units are taken as millimetres: a length of 3500 gives 3.5
                             ' lm, and an area of 2000000 gives 2 m².
-                            tmp.Item("LM") = pLength / 1000
+                            ItemRow.Item("LM") = pLength / 1000
                             If pLength < 0 Then res = False
                         Case "M²".ToUpper
-                            tmp.Item("M2") = pArea / 1000000
+                            ItemRow.Item("M2") = pArea / 1000000
                             If pArea < 0 Then res = False
                         Case "M³".ToUpper
 
@@ -103,9 +103,9 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                             End If
                             res = False
                     End Select
-                    tmp.Item("KGPERUNIT") = matItem.KgPerUnit
-                    tmp.Item("DENSITY") = matItem.Density
-                    tmp.Item("COMMENTS") = matItem.Comments
+                    ItemRow.Item("KGPERUNIT") = matItem.KgPerUnit
+                    ItemRow.Item("DENSITY") = matItem.Density
+                    ItemRow.Item("COMMENTS") = matItem.Comments
                 Else
                     If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Material für " & Me.Category & " / " & Me.MaterialType & " in XLSX nicht definiert.")
@@ -116,10 +116,10 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                 End If
 
                 ' Lets the sorted DataView hand back the instance that owns the row.
-                tmp.Item("internalClassItem") = Me
+                ItemRow.Item("internalClassItem") = Me
 
-                pItemRow = tmp
-                If res = True Then pCadMatEntitiesTable.Rows.Add(tmp)
+                pItemRow = ItemRow
+                If res = True Then pCadMatEntitiesTable.Rows.Add(ItemRow)
 
             Catch ex As Exception
                 If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then

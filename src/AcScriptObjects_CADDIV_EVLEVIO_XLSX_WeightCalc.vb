@@ -495,11 +495,11 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                         Dim lastItemCount As Integer = 1
                         Dim lastCatInXLSID As Integer = 0
                         Dim listCatRowsInXLS As New List(Of Integer)
-                        Dim xx As Integer
-                        While xx < myView.Count
+                        Dim ViewRowIndex As Integer
+                        While ViewRowIndex < myView.Count
 
-                            Dim rowX As DataRow = myView(xx).Row
-                            Dim iInst As CadMatEntityItem = rowX("internalClassItem")
+                            Dim ViewRow As DataRow = myView(ViewRowIndex).Row
+                            Dim iInst As CadMatEntityItem = ViewRow("internalClassItem")
 
                             ' New category: copy template row 7, columns A to L, as its header and
                             ' number categories 1, 2, 3 in order of appearance.
@@ -538,7 +538,7 @@ Partial Public Class AcScriptObjects_CADDIV_EVLEVIO_XLSX_WeightCalc
                                 iInst.writeItemToXLSX(XlsCategorySheet, (XlsRowID - 1), True, lastCatCount, lastItemCount)
                             End If
 
-                            xx += 1
+                            ViewRowIndex += 1
                         End While
 
                         ' Project goes to C1 and the run date to C2 of the template header.

@@ -347,11 +347,11 @@ Public Class AcScriptObjects_ExcelExport
             oTypedCOL_Array(1) = New TypedValue(DxfCode.LayerName, sLayerNameFilter)
             ' Only the "Modelspace only" option adds the LayoutName "Model" entry; "complete
             ' drawing" uses the same SelectAll without it, so inserts in all layouts are found.
-            If pSelType = SelectionTypeConverter.pArr(1) Then
+            If pSelType = SelectionTypeConverter.pSelTypeValues(1) Then
                 ReDim Preserve oTypedCOL_Array(oTypedCOL_Array.GetUpperBound(0) + 1)
                 oTypedCOL_Array(oTypedCOL_Array.GetUpperBound(0)) = New TypedValue(DxfCode.LayoutName, "Model")
             End If
-            Dim oSelFiter As New SelectionFilter(oTypedCOL_Array)
+            Dim oSelFilter As New SelectionFilter(oTypedCOL_Array)
             ' The block name filter is attached only when it is not just "*", so a plain "*" adds
             ' no per-object work. The handler then runs for every object GetSelection or SelectAll
             ' adds and removes those whose name does not match.
@@ -369,8 +369,8 @@ Public Class AcScriptObjects_ExcelExport
             promptOptions.AllowSubSelections = False
 
             Select Case pSelType
-                Case SelectionTypeConverter.pArr(0)     'manually
-                    Dim rPromptSelectionRES As PromptSelectionResult = AcadDocED.GetSelection(promptOptions, oSelFiter)
+                Case SelectionTypeConverter.pSelTypeValues(0)     'manually
+                    Dim rPromptSelectionRES As PromptSelectionResult = AcadDocED.GetSelection(promptOptions, oSelFilter)
                     If rPromptSelectionRES.Status = PromptStatus.OK Then
                         If Not rPromptSelectionRES.Value Is Nothing Then
                             ' An OK status with an empty set is treated like a cancelled prompt
@@ -380,8 +380,8 @@ Public Class AcScriptObjects_ExcelExport
                             End If
                         End If
                     End If
-                Case SelectionTypeConverter.pArr(1)     'automatic modelspace
-                    Dim rPromptSelectionRES As PromptSelectionResult = AcadDocED.SelectAll(oSelFiter)
+                Case SelectionTypeConverter.pSelTypeValues(1)     'automatic modelspace
+                    Dim rPromptSelectionRES As PromptSelectionResult = AcadDocED.SelectAll(oSelFilter)
                     If rPromptSelectionRES.Status = PromptStatus.OK Then
                         If Not rPromptSelectionRES.Value Is Nothing Then
                             If rPromptSelectionRES.Value.GetObjectIds.Length > 0 Then
@@ -389,8 +389,8 @@ Public Class AcScriptObjects_ExcelExport
                             End If
                         End If
                     End If
-                Case SelectionTypeConverter.pArr(2)     'automatic complete drawing
-                    Dim rPromptSelectionRES As PromptSelectionResult = AcadDocED.SelectAll(oSelFiter)
+                Case SelectionTypeConverter.pSelTypeValues(2)     'automatic complete drawing
+                    Dim rPromptSelectionRES As PromptSelectionResult = AcadDocED.SelectAll(oSelFilter)
                     If rPromptSelectionRES.Status = PromptStatus.OK Then
                         If Not rPromptSelectionRES.Value Is Nothing Then
                             If rPromptSelectionRES.Value.GetObjectIds.Length > 0 Then
@@ -497,20 +497,20 @@ Public Class AcScriptObjects_ExcelExport
 
         Dim trans As Transaction = Nothing
         Try
-            Dim iotArr() As ObjectId = e.AddedObjects.GetObjectIds()
-            If iotArr.Length > 0 Then
+            Dim AddedIds() As ObjectId = e.AddedObjects.GetObjectIds()
+            If AddedIds.Length > 0 Then
                 ' An open-close transaction on the database of the added objects is used only to
                 ' read block names while the selection is in progress.
-                trans = iotArr(0).Database.TransactionManager.StartOpenCloseTransaction
+                trans = AddedIds(0).Database.TransactionManager.StartOpenCloseTransaction
 
                 ' Walks from the last index down because e.Remove(i) drops an entry from the set
                 ' being built; removing at the end first leaves the lower indices, which are still
                 ' to be checked, unchanged.
-                For i As Integer = iotArr.GetUpperBound(0) To iotArr.GetLowerBound(0) Step -1
-                    Dim iot As ObjectId = iotArr(i)
+                For i As Integer = AddedIds.GetUpperBound(0) To AddedIds.GetLowerBound(0) Step -1
+                    Dim AddedId As ObjectId = AddedIds(i)
 
                     Dim blkName As String = ""
-                    Dim blk As BlockReference = TryCast(trans.GetObject(iot, OpenMode.ForRead), BlockReference)
+                    Dim blk As BlockReference = TryCast(trans.GetObject(AddedId, OpenMode.ForRead), BlockReference)
                     ' A dynamic block reference can point to an anonymous block, so its own Name
                     ' would not match the user's filter; the name of the dynamic definition is
                     ' used instead.
@@ -765,18 +765,18 @@ Public Class AcScriptObjects_ExcelExport
         ''' <summary>
         ''' These texts are the stored values of Selection_Type and getSelection compares them by
         ''' exact text. A saved setting whose text no longer matches an entry falls through every
-        ''' Case and selects nothing. The default "manually" equals pArr(0).
+        ''' Case and selects nothing. The default "manually" equals pSelTypeValues(0).
         ''' </summary>
-        Friend Shared pArr() As String = {"manually", "automatic, Modelspace only", "automatic, complete drawing (Modelspace and all Layouts)"}
+        Friend Shared pSelTypeValues() As String = {"manually", "automatic, Modelspace only", "automatic, complete drawing (Modelspace and all Layouts)"}
         Public Overrides Function GetStandardValuesSupported(ByVal context As System.ComponentModel.ITypeDescriptorContext) As Boolean
             Return True
         End Function
         Public Overrides Function GetStandardValues(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.ComponentModel.TypeConverter.StandardValuesCollection
-            Return New System.ComponentModel.TypeConverter.StandardValuesCollection(pArr)
+            Return New System.ComponentModel.TypeConverter.StandardValuesCollection(pSelTypeValues)
         End Function
         ''' <summary>
-        ''' Exclusive values limit the grid to a drop-down of pArr, so only those texts can be
-        ''' entered there.
+        ''' Exclusive values limit the grid to a drop-down of pSelTypeValues, so only those texts can
+        ''' be entered there.
         ''' </summary>
         Public Overrides Function GetStandardValuesExclusive(ByVal context As System.ComponentModel.ITypeDescriptorContext) As Boolean
             Return True

@@ -436,10 +436,10 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                 'Try obtaining the Reference DWG
                                 'IMPORTANT - It could be, that a reference dwg is found - but NOT referencing the current MainDWG - Bu tin theory also possible and not an error. In this case - the ID from ref-dwg would NOT be in the const-list
                                 If CurrTargetDB Is Nothing Then
-                                    For Each curS As ObjectId In CType(TrAct.GetObject(AcadDocDB.BlockTableId, OpenMode.ForRead), BlockTable)
-                                        If curS.IsValid AndAlso curS.IsErased = False Then
+                                    For Each curBtrId As ObjectId In CType(TrAct.GetObject(AcadDocDB.BlockTableId, OpenMode.ForRead), BlockTable)
+                                        If curBtrId.IsValid AndAlso curBtrId.IsErased = False Then
                                             'Check if current Record points to CurrRefDWGName 
-                                            Dim CurrBTR As BlockTableRecord = CType(TrAct.GetObject(curS, OpenMode.ForRead), BlockTableRecord)
+                                            Dim CurrBTR As BlockTableRecord = CType(TrAct.GetObject(curBtrId, OpenMode.ForRead), BlockTableRecord)
                                             'check if stored Reference-Drawing-Name is part of referencefiles list
                                             If CurrBTR.IsFromExternalReference = True OrElse CurrBTR.IsFromOverlayReference = True Then
                                                 ' The xref match compares only the file name without
@@ -453,7 +453,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
                                                         ' The xref file is locked before its database is
                                                         ' edited. The lock is released only after the commit
                                                         ' at the end of this drawing name.
-                                                        XRefLock = Bricscad.ApplicationServices.XrefFileLock.LockFile(curS)
+                                                        XRefLock = Bricscad.ApplicationServices.XrefFileLock.LockFile(curBtrId)
                                                     End If
                                                     'Obtain Ref-Dwg-DataBase (if not yet done already)
                                                     If CurrTargetDB Is Nothing Then
@@ -1674,7 +1674,7 @@ Public Class AcScriptObjects_ExcelExport_CommonFunctions
 
 
     'Gets ConnectionString for Excel-File
-    Private Shared Function getXlsConnStr2(ByVal FileName As String) As String
+    Private Shared Function getXlsConnStr_ODBC(ByVal FileName As String) As String
         Dim returnValue As String = ""
         'Adding Initialization Catalog - as expFileDatabase to connStr
         returnValue = "Driver={Microsoft Excel Driver (*.xls, *.xlsx, *.xlsm, *.xlsb)};DBQ=" & FileName.Trim & ";"
